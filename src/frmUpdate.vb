@@ -41,14 +41,15 @@ Public Class frmUpdate
 
     Private Sub frmUpdate_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Me.Refresh()
+        Application.DoEvents()
         If Not My.Computer.FileSystem.DirectoryExists("C:\quamenex\colombo\updates") Then
             My.Computer.FileSystem.CreateDirectory("C:\quamenex\colombo\updates")
         End If
         'Prueba ftp
-        DescargarFichero("ftp://ftp.updates-server.example", "<FTP_USER>", "<FTP_PASSWORD>", "10032015\colombo.exe", "C:\quamenex\colombo\Updates\colombo.exe")
-        DescargarFichero("ftp://ftp.updates-server.example", "<FTP_USER>", "<FTP_PASSWORD>", "10032015\bricon.mdb", "C:\quamenex\colombo\Updates\bricon.mdb")
-        DescargarFichero("ftp://ftp.updates-server.example", "<FTP_USER>", "<FTP_PASSWORD>", "10032015\colomboterminal.mdb", "C:\quamenex\colombo\Updates\colomboterminal.mdb")
-        DescargarFichero("ftp://ftp.updates-server.example", "<FTP_USER>", "<FTP_PASSWORD>", "10032015\benzing_com.dll", "C:\quamenex\colombo\Updates\benzing_com.dll")
+        DescargarFichero(My.Settings.ServidorFTP, "<FTP_USER>", "<FTP_PASSWORD>", "10032015\colombo.exe", "C:\quamenex\colombo\updates\colombo.exe")
+        DescargarFichero(My.Settings.ServidorFTP, "<FTP_USER>", "<FTP_PASSWORD>", "10032015\bricon.mdb", "C:\quamenex\colombo\updates\bricon.mdb")
+        DescargarFichero(My.Settings.ServidorFTP, "<FTP_USER>", "<FTP_PASSWORD>", "10032015\colomboterminal.mdb", "C:\quamenex\colombo\updates\colomboterminal.mdb")
+        DescargarFichero(My.Settings.ServidorFTP, "<FTP_USER>", "<FTP_PASSWORD>", "10032015\benzing_com.dll", "C:\quamenex\colombo\updates\benzing_com.dll")
         If My.Computer.FileSystem.FileExists("C:\quamenex\colombo\updates\colombo.exe") Then
             My.Computer.FileSystem.RenameFile("C:\quamenex\colombo\colombo.exe", Format(Now, "yyyyMMddHHmmss") & "_colombo.old")
             My.Computer.FileSystem.MoveFile("C:\quamenex\colombo\updates\colombo.exe", "C:\quamenex\colombo\colombo.exe")

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("ftp://ftp.updates-server.example")>  _
+        Public ReadOnly Property ServidorFTP() As String
+            Get
+                Return CType(Me("ServidorFTP"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
