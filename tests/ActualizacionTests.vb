@@ -105,8 +105,9 @@ Public Class ActualizacionTests
             Actualizar(instalacion, servidor)
         End Using
         Assert.Equal("nuevo colombo.exe", File.ReadAllText(Ruta(instalacion, "colombo.exe")))
-        Assert.Matches("^\d{14}_colombo\.old$", Path.GetFileName(Antiguo(instalacion, "colombo").Single()))
-        Assert.Equal("antiguo colombo.exe", File.ReadAllText(Antiguo(instalacion, "colombo").Single()))
+        Dim programaAntiguo = Antiguo(instalacion, "colombo").Single()
+        Assert.Matches("^\d{14}_colombo\.old$", Path.GetFileName(programaAntiguo))
+        Assert.Equal("antiguo colombo.exe", File.ReadAllText(programaAntiguo))
         Assert.Equal("antiguo bricon.mdb", File.ReadAllText(Ruta(instalacion, "bricon.mdb")))
         Assert.Equal("nuevo bricon.mdb", File.ReadAllText(Ruta(instalacion, "updates\bricon.mdb")))
         Assert.Equal("nuevo colomboterminal.mdb", File.ReadAllText(Ruta(instalacion, "colomboterminal.mdb")))
