@@ -7,6 +7,7 @@ Imports System.IO
 Public Class frmUpdate
     Public Function DescargarFichero(ByVal ServidorUri As String, ByVal strFTPUser As String, ByVal strFTPPass As String, ByVal strOrigen As String, ByVal destino As String) As Boolean
         DescargarFichero = True
+        Dim ficheroCreado As Boolean = False
         Try
             Dim ftpRequesthkft As FtpWebRequest = DirectCast(FtpWebRequest.Create(ServidorUri & "/" & strOrigen), FtpWebRequest)
             'Credentials
@@ -18,6 +19,7 @@ Public Class frmUpdate
             Using ftpResponse As FtpWebResponse = DirectCast(ftpRequesthkft.GetResponse, FtpWebResponse)
                 Using stream As Stream = ftpResponse.GetResponseStream()
                     Using fs As New FileStream(destino, FileMode.Create)
+                        ficheroCreado = True
                         Dim buffer(2047) As Byte
                         Dim read As Integer = 0
                         Do
@@ -35,6 +37,7 @@ Public Class frmUpdate
             DescargarFichero = True
         Catch ex As Exception
             DescargarFichero = False
+            If ficheroCreado Then File.Delete(destino)
         End Try
         Return DescargarFichero
     End Function

@@ -95,6 +95,13 @@ Public Class ActualizacionTests
             Assert.False(ventana.DescargarFichero(servidor.Uri, Usuario, "otra", "10032015\colombo.exe", destino))
             Assert.False(ventana.DescargarFichero(servidor.Uri, Usuario, Clave, "10032015\bricon.mdb", destino))
             Assert.False(File.Exists(destino))
+            ' pyftpdlib abre la transferencia de una FIFO y la corta con un 426: el fichero a medias no queda.
+            Dim cortada = Path.Combine(servida, "10032015", "colomboterminal.mdb")
+            Process.Start("mkfifo", $"""{cortada}""").WaitForExit()
+            Using New FileStream(cortada, FileMode.Open, FileAccess.ReadWrite)
+                Assert.False(ventana.DescargarFichero(servidor.Uri, Usuario, Clave, "10032015\colomboterminal.mdb", destino))
+            End Using
+            Assert.False(File.Exists(destino))
         End Using
     End Sub
 
