@@ -9,14 +9,14 @@ Public Class frmUpdate
         DescargarFichero = True
         Dim ficheroCreado As Boolean = False
         Try
-            Dim ftpRequesthkft As FtpWebRequest = DirectCast(FtpWebRequest.Create(ServidorUri & "/" & strOrigen), FtpWebRequest)
+            Dim ftpRequest As FtpWebRequest = DirectCast(FtpWebRequest.Create(ServidorUri & "/" & strOrigen), FtpWebRequest)
             'Credentials
             
-            ftpRequesthkft.KeepAlive = False
-            ftpRequesthkft.UseBinary = True
-            ftpRequesthkft.Credentials = New NetworkCredential(strFTPUser, strFTPPass)
-            ftpRequesthkft.Method = WebRequestMethods.Ftp.DownloadFile
-            Using ftpResponse As FtpWebResponse = DirectCast(ftpRequesthkft.GetResponse, FtpWebResponse)
+            ftpRequest.KeepAlive = False
+            ftpRequest.UseBinary = True
+            ftpRequest.Credentials = New NetworkCredential(strFTPUser, strFTPPass)
+            ftpRequest.Method = WebRequestMethods.Ftp.DownloadFile
+            Using ftpResponse As FtpWebResponse = DirectCast(ftpRequest.GetResponse, FtpWebResponse)
                 Using stream As Stream = ftpResponse.GetResponseStream()
                     Using fs As New FileStream(destino, FileMode.Create)
                         ficheroCreado = True
